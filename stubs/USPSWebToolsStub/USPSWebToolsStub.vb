@@ -74,7 +74,7 @@ Public Module USPSWebToolsStub
         Next
 
         ' Distance between the two ZIPs' sectional centers
-        Dim Gap As Integer = Math.Abs(CInt(Origin.PadLeft(5, "0"c).Substring(0, 3)) - CInt(Destination.PadLeft(5, "0"c).Substring(0, 3)))
+        Dim Gap As Integer = Math.Abs(Prefix(Origin, 3) - Prefix(Destination, 3))
         Dim PriorityDays As Integer = If(Gap = 0, 1, If(Gap < 100, 2, 3))
 
         Select Case Api
@@ -99,13 +99,13 @@ Public Module USPSWebToolsStub
             Services = {New String() {"A0201", "Second Day", "3:00 PM", "5:00 PM"}, New String() {"A0202", "Second Delivery Day", "3:00 PM", "5:00 PM"}}
         End If
 
-        Dim Region As Integer = CInt(Origin.PadLeft(5, "0"c).Substring(0, 1))
+        Dim Region As Integer = Prefix(Origin, 1)
         Return (<ExpressMailCommitmentResponse>
                     <OriginCity><%= Cities(Region) %></OriginCity>
                     <OriginState><%= States(Region) %></OriginState>
                     <OriginZIP><%= Origin %></OriginZIP>
-                    <DestinationCity><%= Cities(CInt(Destination.PadLeft(5, "0"c).Substring(0, 1))) %></DestinationCity>
-                    <DestinationState><%= States(CInt(Destination.PadLeft(5, "0"c).Substring(0, 1))) %></DestinationState>
+                    <DestinationCity><%= Cities(Prefix(Destination, 1)) %></DestinationCity>
+                    <DestinationState><%= States(Prefix(Destination, 1)) %></DestinationState>
                     <DestinationZIP><%= Destination %></DestinationZIP>
                     <Date><%= ShipDate.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture) %></Date>
                     <Time><%= Date.Now.ToString("HH:mm", Globalization.CultureInfo.InvariantCulture) %></Time>
@@ -124,6 +124,11 @@ Public Module USPSWebToolsStub
                             </Location>
                         </Commitment> %>
                 </ExpressMailCommitmentResponse>).ToString()
+    End Function
+
+    ' The first digits of a ZIP written with five
+    Private Function Prefix(ByVal Zip As String, ByVal Digits As Integer) As Integer
+        Return CInt(Zip.PadLeft(5, "0"c).Substring(0, Digits))
     End Function
 
     Private Function Field(ByVal Request As XmlDocument, ByVal Name As String) As String
