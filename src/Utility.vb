@@ -1,7 +1,6 @@
 Imports System.Net
 Imports System.Net.Http
 Imports System.Text.RegularExpressions
-Imports System.Xml
 
 ''=======================================================================
 ''BEGIN MODULE: Utility
@@ -93,9 +92,10 @@ Friend Module Utility
             ' Go through the Proxy Server if one is Enabled
             If ProxyValues.ProxyEnabled Then
 
-                Dim Proxy As New WebProxy(ProxyValues.ProxyAddress)
-
-                If ProxyValues.ProxyPort > 0 Then Proxy = New WebProxy(ProxyValues.ProxyAddress, ProxyValues.ProxyPort)
+                ' Its port when one is set
+                Dim Proxy As WebProxy = If(ProxyValues.ProxyPort > 0, _
+                                           New WebProxy(ProxyValues.ProxyAddress, ProxyValues.ProxyPort), _
+                                           New WebProxy(ProxyValues.ProxyAddress))
 
                 If ProxyValues.ProxyID <> "" Then Proxy.Credentials = New NetworkCredential(ProxyValues.ProxyID, ProxyValues.ProxyPassword, ProxyValues.ProxyDomain)
 
