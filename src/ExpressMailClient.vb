@@ -236,7 +236,7 @@ Friend Class ExpressMailClient
             ParseErrorResponse(TransactionDetails)
 
             ' Process the Commitment Response
-            ProcessExpressRateQuoteResponse(TransactionDetails, ExpressMailResponse)
+            ProcessExpressCommitmentResponse(TransactionDetails, ExpressMailResponse)
 
 
         End If
@@ -264,7 +264,7 @@ Friend Class ExpressMailClient
     End Function
 
     ''------------------------------------------------------------------------
-    '' PROCEDURE:      ProcessExpressRateQuoteResponse
+    '' PROCEDURE:      ProcessExpressCommitmentResponse
     '' DESCRIPTION:    Responsible for creating a response object from the USPS response
     '' 
     '' INPUT:          TransactionDetails as RequestContext
@@ -273,7 +273,7 @@ Friend Class ExpressMailClient
     '' ASSUMPTIONS:    none
     '' EFFECTS:        none
     ''------------------------------------------------------------------------
-    Private Sub ProcessExpressRateQuoteResponse(ByVal TransactionDetails As RequestContext, _
+    Private Sub ProcessExpressCommitmentResponse(ByVal TransactionDetails As RequestContext, _
                                                  ByRef ExpressMailResponse As USPSTNTExpressResponse)
 
         '' If there was no Error, we know we can process the request
